@@ -23,10 +23,16 @@ Public Class Engine
     Private oadress As DvApi32.Address
     Private otaskitem As DvApi32.TaskItem
 
+    Private _Logfile As String
+    Private temppath As String
+    Private KerioObjectNummer As Integer
+    Private KerioDestinationFolders As New List(Of String)
+
     ''' <summary>
-    ''' With Ansi marshalling, the native call fills the passed buffer with a file path.
+    ''' With Ansi marshalling, the native call fills the passed buffer with a file path: a ByVal
+    ''' String goes out as that buffer, and what the call writes there is copied back.
     ''' </summary>
-    Private Declare Ansi Function DVEmlFromMailItem Lib "DvApi32" (ByVal oMailItem As DvApi32.MailItem, ByRef strFileName As String) As Long
+    Private Declare Ansi Function DVEmlFromMailItem Lib "DvApi32" (ByVal oMailItem As DvApi32.MailItem, ByVal strFileName As String) As Long
 
     ''' <summary>
     ''' Auto never resolves to Reminder; Reminder applies only when passed explicitly. Auto itself
