@@ -25,7 +25,7 @@ Public Class Engine
 
     Private _Logfile As String
     Private temppath As String
-    Private KerioObjectNummer As Integer
+    Private KerioObjectNummer As Integer = 1
     Private KerioDestinationFolders As New List(Of String)
 
     ''' <summary>

@@ -150,7 +150,9 @@ Namespace MailBee.Mime
                     If Value IsNot Nothing Then Item.SetRawValue(Text.Encoding.ASCII.GetBytes(" " & Value & vbCrLf))
                 Next
             End If
-            Message.WriteTo(Filename)
+            Dim Format As MimeKit.FormatOptions = MimeKit.FormatOptions.Default.Clone()
+            Format.NewLineFormat = MimeKit.NewLineFormat.Dos
+            Message.WriteTo(Format, Filename)
         End Sub
 
         ''' <summary>
