@@ -305,6 +305,20 @@ Public Class MigrateTests
         Assert.Empty(New Engine().DecodeDays(0))
     End Sub
 
+    <Fact>
+    Public Sub ProgressDialogPaintsItsLabelsOnRefresh()
+        Using Dialog As New Form1
+            Dialog.Show()
+            Dim Label As Control = Dialog.Controls("Label1")
+            Dim Painted As Boolean = False
+            AddHandler Label.Paint, Sub() Painted = True
+            Label.Text = "Fortschritt - Nachricht 1 von 2"
+            Dialog.Refresh()
+
+            Assert.True(Painted)
+        End Using
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If IO.Directory.Exists(Root) Then IO.Directory.Delete(Root, True)
     End Sub
