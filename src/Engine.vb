@@ -204,7 +204,7 @@ Public Class Engine
             WriteProcessLog(" Quellordner Displayname  :" & oArchive.FullPath.ToString)
             WriteProcessLog(" Quellordner Realname     :" & oArchive.ID.ToString)
             WriteProcessLog(" Zielordner               :" & Ziel)
-            WriteProcessLog(" Zieldatentyp             :" & Datentyp.ToString)
+            WriteProcessLog(" Zieldatentyp             :" & _Datentyp.ToString)
             WriteProcessLog(" Anzahl Objekte im Ordner :" & oArchive.AllItems.Count.ToString)
             WriteProcessLog(" Keine Kerio Steuerdateien:" & NoKerioFiles.ToString)
             WriteProcessLog("--------------------------------------------------------------------------------------------------------------------------------------")
@@ -476,7 +476,7 @@ Public Class Engine
                 Case DvApi32.DvItemTypes.dvItemTypeVoice
                     ovoiceitem = Messageitem
                     Attachement = ovoiceitem.Content.ToString
-                    Betreff = "Telefax: " & ovoiceitem.Subject
+                    Betreff = "Sprachnachricht: " & ovoiceitem.Subject
                     Dim Absender As String = ovoiceitem.Fields.Item("SRFrom").Value
                     Try
                         Dim EmpfaengerName As String = ovoiceitem.To.ToString
@@ -584,6 +584,9 @@ Public Class Engine
             foMailMessage.Attachments.Add(Attachement, AttName)
 
             foMailMessage.SaveMessage(Destination)
+            ' The fax's PDF and the mail's export are temporary files; a voice item's content is
+            ' its source file and stays.
+            If Messageitem.Type <> DvApi32.DvItemTypes.dvItemTypeVoice Then IO.File.Delete(Attachement)
 
             ' The number advances only after the message was saved.
             KerioObjectNummer += 1
@@ -789,8 +792,8 @@ Public Class Engine
 
                 Case DvApi32.DvItemTypes.dvItemTypeAppointment
 
-                    ' Every failure inside this Try is dropped without a log entry. The number
-                    ' advances only after the save and all three file times have succeeded.
+                    ' A failure inside this Try is handed on to the outer Catch, which logs it. The
+                    ' number advances only after the save and all three file times have succeeded.
                     Try
                         ocalendaritem = Messageitem
                         Dim Destination As String = ""
@@ -830,11 +833,11 @@ Public Class Engine
                         ' Erinnerung
                         If ocalendaritem.Reminder >= 0 Then
                             ' A negative Reminder means no alarm. From 0 up, the value becomes the
-                            ' alarm's offset and duration in minutes. Example: 15 gives a
-                            ' 15-minute offset.
+                            ' alarm's duration in minutes and its offset before the start. Example:
+                            ' 15 gives a trigger 15 minutes before the start.
                             Dim alarm As New iCal.Alarm()
                             alarm.Duration = New TimeSpan(0, ocalendaritem.Reminder, 0)
-                            alarm.Trigger = New iCal.Trigger(New TimeSpan(0, ocalendaritem.Reminder, 0))
+                            alarm.Trigger = New iCal.Trigger(New TimeSpan(0, -ocalendaritem.Reminder, 0))
                             alarm.Action = iCal.AlarmAction.Display
                             alarm.Description = "Reminder"
                             event_component.Alarms.Add(alarm)
@@ -955,6 +958,7 @@ Public Class Engine
                         KerioObjectNummer = KerioObjectNummer + 1
 
                     Catch ex As Exception
+                        Throw
                     End Try
                 Case Else
 
@@ -1041,9 +1045,9 @@ Public Class Engine
                     Dim task As iCal.Todo = Calender.Create(Of iCal.Todo)()
 
                     task.Start = New iCal.iCalDateTime(Date.Parse(otaskitem.StartTime.ToString))
-                    ' DateCompleted is parsed in every case. If its text cannot be parsed, the
-                    ' whole task is logged as failed and not written.
-                    task.Completed = New iCal.iCalDateTime(Date.Parse(otaskitem.DateCompleted.ToString))
+                    ' An open task without DateCompleted gets no completion date. A text that cannot
+                    ' be parsed logs the whole task as failed, and it is not written.
+                    If otaskitem.DateCompleted.ToString <> "" Then task.Completed = New iCal.iCalDateTime(Date.Parse(otaskitem.DateCompleted.ToString))
 
                     ' The creation time is taken from the start time.
                     task.Created = New iCal.iCalDateTime(Date.Parse(otaskitem.StartTime.ToString))
@@ -1076,10 +1080,10 @@ Public Class Engine
                     ' Erinnerung
                     If otaskitem.Reminder >= 0 Then
                         ' Same rule as for appointments: a negative Reminder means no alarm,
-                        ' otherwise the minutes are the offset.
+                        ' otherwise the minutes are the offset before the start.
                         Dim alarm As New iCal.Alarm()
                         alarm.Duration = New TimeSpan(0, otaskitem.Reminder, 0)
-                        alarm.Trigger = New iCal.Trigger(New TimeSpan(0, otaskitem.Reminder, 0))
+                        alarm.Trigger = New iCal.Trigger(New TimeSpan(0, -otaskitem.Reminder, 0))
                         alarm.Action = iCal.AlarmAction.Display
                         alarm.Description = "Reminder"
                         task.Alarms.Add(alarm)
@@ -1232,7 +1236,7 @@ Public Class Engine
 
                 vCard.Phones.Add(New vCards.vCardPhone(oadressitem.GetField("PhoneCar"), vCards.vCardPhoneTypes.Car))
                 vCard.Phones.Add(New vCards.vCardPhone(oadressitem.GetField("PhoneMobile"), vCards.vCardPhoneTypes.Cellular))
-                vCard.Phones.Add(New vCards.vCardPhone(oadressitem.GetField("PhoneCompany"), vCards.vCardPhoneTypes.Cellular Or vCards.vCardPhoneTypes.Voice))
+                vCard.Phones.Add(New vCards.vCardPhone(oadressitem.GetField("PhoneCompany"), vCards.vCardPhoneTypes.Work Or vCards.vCardPhoneTypes.Voice))
                 vCard.Phones.Add(New vCards.vCardPhone(oadressitem.GetField("AltFaxNumber"), vCards.vCardPhoneTypes.Fax))
                 vCard.Phones.Add(New vCards.vCardPhone(oadressitem.GetField("PhonePrivate"), vCards.vCardPhoneTypes.Home))
                 vCard.Phones.Add(New vCards.vCardPhone(oadressitem.GetField("PhonePrivate2"), vCards.vCardPhoneTypes.Home Or vCards.vCardPhoneTypes.Voice))

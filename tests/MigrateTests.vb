@@ -103,17 +103,23 @@ Public Class MigrateTests
 
     <Fact>
     Public Sub EventsFolderGivesEventWithAlarmAndRecurrence()
-        Dim Source As String = Archive("Termine", "dvArchiveDisplayEvents", Item("Type: dvItemTypeAppointment", "Subject: Teamrunde", "StartTime: 2026-03-02 10:00:00", "StopTime: 2026-03-02 11:00:00", "StatusTime: 2026-03-01 12:00:00", "ShowAs: dvBusyShowAsType", "Private: True", "Reminder: 15", "IsRecurring: True", "RecurrenceType: dvWeeklyApptRecType", "Interval: 1", "DayOfWeekMask: 10", "EndDate: 2026-06-29 10:00:00"))
+        Dim Source As String = Archive("Termine", "dvArchiveDisplayEvents", Item("Type: dvItemTypeAppointment", "Subject: Teamrunde", "StartTime: 2026-03-02 10:00:00", "StopTime: 2026-03-02 11:00:00", "StatusTime: 2026-03-01 12:00:00", "ShowAs: dvBusyShowAsType", "Private: True", "Reminder: 15", "IsRecurring: True", "RecurrenceType: dvWeeklyApptRecType", "Interval: 1", "DayOfWeekMask: 10", "EndDate: 2026-06-29 10:00:00"),
+            Appointment("Unlesbar", "Attachment: fehlt.pdf"))
         Assert.True(Run(Source, Engine.Datentyp.Calendar))
 
         Dim Calendar As String = Part(Message(1), "text/calendar")
         Assert.Contains("BEGIN:VEVENT", Calendar)
         Assert.Contains("SUMMARY:Teamrunde", Calendar)
         Assert.Contains("DTSTART:20260302T100000", Calendar)
-        Assert.Contains("TRIGGER:PT15M", Calendar)
+        ' The alarm fires 15 minutes before the start.
+        Assert.Contains("TRIGGER:-PT15M", Calendar)
         Assert.Contains("RRULE:FREQ=WEEKLY;UNTIL=20260629T100000;INTERVAL=1;BYDAY=WE,MO", Calendar)
         Assert.Contains("CLASS:PRIVATE", Calendar)
         Assert.Contains("X-MICROSOFT-CDO-BUSYSTATUS:BUSY", Calendar)
+        ' An appointment that cannot be converted is logged, not dropped silently.
+        Assert.Equal({"00000001.eml"}, Messages())
+        Assert.Contains("Zieldatentyp: Kalender", Log(".logma"))
+        Assert.Contains("Betreff     : Unlesbar", Log(".logma"))
     End Sub
 
     <Fact>
@@ -137,7 +143,8 @@ Public Class MigrateTests
 
     <Fact>
     Public Sub TasksFolderGivesTodoWithStatusAndPercentage()
-        Dim Source As String = Archive("Aufgaben", "dvArchiveDisplayTasks", Item("Type: dvItemTypeNewsgroupPost", "Subject: Bericht", "StartTime: 2026-03-02 08:00:00", "DateCompleted: 2026-03-20 17:00:00", "StatusTime: 2026-03-02 08:00:00", "TaskStatus: 2", "Percentage: 40", "Reminder: -1"))
+        Dim Source As String = Archive("Aufgaben", "dvArchiveDisplayTasks", Item("Type: dvItemTypeNewsgroupPost", "Subject: Bericht", "StartTime: 2026-03-02 08:00:00", "DateCompleted: 2026-03-20 17:00:00", "StatusTime: 2026-03-02 08:00:00", "TaskStatus: 2", "Percentage: 40", "Reminder: -1"),
+            Item("Type: dvItemTypeNewsgroupPost", "Subject: Offen", "StartTime: 2026-03-02 08:00:00", "StatusTime: 2026-03-02 08:00:00", "TaskStatus: 1", "Reminder: 30"))
         Assert.True(Run(Source, Engine.Datentyp.Task))
 
         Dim Calendar As String = Part(Message(1), "text/calendar")
@@ -148,6 +155,10 @@ Public Class MigrateTests
         Assert.Contains("COMPLETED:20260320T170000", Calendar)
         ' A negative reminder gives no alarm.
         Assert.DoesNotContain("VALARM", Calendar)
+        ' An open task without a completion date is written without one, its alarm before the start.
+        Dim Open As String = Part(Message(2), "text/calendar")
+        Assert.DoesNotContain("COMPLETED:", Open)
+        Assert.Contains("TRIGGER:-PT30M", Open)
     End Sub
 
     <Fact>
