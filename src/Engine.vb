@@ -614,7 +614,7 @@ Public Class Engine
     Private Function MigrateObject(ByVal Messageitem As DvApi32.MessageItem, ByVal KerioDestinationFolder As String) As Boolean
         Select Case Messageitem.Type
             Case DvApi32.DvItemTypes.dvItemTypeAppointment
-                MigrateCalendarlObject(Messageitem, KerioDestinationFolder)
+                MigrateCalendarObject(Messageitem, KerioDestinationFolder)
             Case DvApi32.DvItemTypes.dvItemTypeMail
                 MigrateEmailObject(Messageitem, KerioDestinationFolder)
             Case DvApi32.DvItemTypes.dvItemTypeFax
@@ -781,7 +781,7 @@ Public Class Engine
 
     End Function
 
-    Private Function MigrateCalendarlObject(ByVal Messageitem As DvApi32.MessageItem, ByVal KerioDestinationFolder As String) As Boolean
+    Private Function MigrateCalendarObject(ByVal Messageitem As DvApi32.MessageItem, ByVal KerioDestinationFolder As String) As Boolean
 
         MailBee.Global.LicenseKey = "YOUR-MAILBEE-LICENSE-KEY"
 
