@@ -272,9 +272,7 @@ Public Class Engine
                 foDialog.Label1.Text = "Fortschritt - Nachricht " & foDialog.ProgressBar1.Value.ToString & " von " & foDialog.ProgressBar1.Maximum.ToString
                 foDialog.Refresh()
                 Dim iDLoopcount As Integer = 0
-                Dim counter As Integer = oMessageItems.Count - 1
-                For i As Integer = 0 To counter
-                    counter += 1
+                For i As Integer = 0 To oMessageItems.Count - 1
                     Try
 
                         oMessageitem = oMessageItems.Item(i)
@@ -435,7 +433,6 @@ Public Class Engine
         Dim Attachement As String = ""
         Dim Body As String = ""
         Dim Dtstart As String = ""
-        Dim Dtend As String = ""
         Dim AttName As String = ""
         MailBee.Global.LicenseKey = "YOUR-MAILBEE-LICENSE-KEY"
 
@@ -456,12 +453,6 @@ Public Class Engine
                     PDFLib.TiffToPDF(ofaxitem.Image.ToString)
                     PDFLib.Save()
 
-                    If ofaxitem.To.ToString <> "" Then
-                        Dim EmpfaengerName As String = ofaxitem.To.ToString
-                    Else
-                        Dim EmpfaengerName As String = ofaxitem.Fields.Item("RoutingID").value
-                    End If
-                    Dim sender As String = ofaxitem.Fields.Item("SRFrom").Value
                     Betreff = "Telefax: " & ofaxitem.Subject
                     AttName = "Telefax.pdf"
                     Dtstart = ofaxitem.Fields.Item("StatusTime").Value
@@ -477,12 +468,6 @@ Public Class Engine
                     ovoiceitem = Messageitem
                     Attachement = ovoiceitem.Content.ToString
                     Betreff = "Sprachnachricht: " & ovoiceitem.Subject
-                    Dim Absender As String = ovoiceitem.Fields.Item("SRFrom").Value
-                    Try
-                        Dim EmpfaengerName As String = ovoiceitem.To.ToString
-                    Catch ex As Exception
-
-                    End Try
 
                     Dtstart = ovoiceitem.Fields.Item("StatusTime").Value
                     Body += "-----------------------------------------------------" & vbCrLf
@@ -517,10 +502,7 @@ Public Class Engine
                     End If
                     Attachement = Puffer
                     AttName = "Email.eml"
-                    'Absender und Empfaenger
                     Betreff = oMailItem.Subject.ToString
-                    Dim Empfaenger As String = oMailItem.To.ToString
-                    Dim Absender As String = oMailItem.From.ToString
                     Dtstart = oMailItem.Fields.Item("StatusTime").Value
                     Body += "-----------------------------------------------------" & vbCrLf
                     Body += "Emailnachricht" & vbCrLf
@@ -675,7 +657,6 @@ Public Class Engine
                         Catch ex As Exception
                         End Try
                         Dim Destination As String = ""
-                        Dim Attachement As String = ""
                         Dim buffer As String = Space(260)
                         Dim Gelesen As Long = 0
                         Dim Puffer As String = ""
@@ -797,7 +778,6 @@ Public Class Engine
                     Try
                         ocalendaritem = Messageitem
                         Dim Destination As String = ""
-                        Dim buffer As String = Space(260)
                         Destination = KerioDestinationFolder & "\#msgs\" & KerioObjectNummer.ToString("00000000") & ".eml"
 
                         Dim foMailMessage As New MailBee.Mime.MailMessage
@@ -1035,7 +1015,6 @@ Public Class Engine
 
                     otaskitem = Messageitem
                     Dim Destination As String = ""
-                    Dim buffer As String = Space(260)
                     Destination = KerioDestinationFolder & "\#msgs\" & KerioObjectNummer.ToString("00000000") & ".eml"
 
                     Dim foMailMessage As New MailBee.Mime.MailMessage
@@ -1353,8 +1332,6 @@ Public Class Engine
                     ' attached as, a copy in the spool folder. An existing copy of the same name
                     ' is overwritten.
                     IO.File.Copy(ofaxitem.Image.ToString, Quellenname, True)
-                    Dim pdfoptinal As New PDFTech.PDFCreationOptions()
-
                     Dim PDFLib As New PDFTech.PDFDocument(Attachement)
 
 
@@ -1755,8 +1732,6 @@ Public Class Engine
             Dim result As New List(Of String)
 
 
-            Dim cnt As Double = 0
-
             ' This stack stores the directories to process.
             Dim stack As New Stack(Of String)
 
@@ -1770,7 +1745,6 @@ Public Class Engine
                 Try
                     ' Add the directory
                     result.Add(dir)
-                    cnt = cnt + 1
                     ' Loop through all subdirectories and add them to the stack.
                     Dim directoryName As String
                     ' Children are popped in reverse of the listed order.

@@ -4,9 +4,6 @@
 
 Namespace PDFTech
 
-    Public Class PDFCreationOptions
-    End Class
-
     Public Class PDFDocument
         Public Shared License As String
         Private ReadOnly Path As String
