@@ -118,7 +118,7 @@ Public Class Engine
 
             WriteProcessLog("Anmeldung erfolgreich")
 
-            oArchive = oAcc.ArchiveFromID(DavidSourceFolder.ToString)
+            oArchive = oAcc.ArchiveFromID(DavidSourceFolder)
             ' Spool folder for temporary PDF, TIFF and WAV files, created under DavidRoot when
             ' missing.
             temppath = oAcc.DavidRoot & "\GoodByeDavid\Spool\"
@@ -132,7 +132,7 @@ Public Class Engine
 
         ' The root path is read once before the loop so that every subfolder's FullPath can be
         ' made relative to it.
-        Dim Quellroot As String = oArchive.FullPath.ToString
+        Dim Quellroot As String = oArchive.FullPath
 
         Dim Folders As New List(Of String)
         Select Case IncludeSubfolders
@@ -151,7 +151,7 @@ Public Class Engine
 
         For Each Folder As String In Folders
 
-            oArchive = oAcc.ArchiveFromID(Folder.ToString)
+            oArchive = oAcc.ArchiveFromID(Folder)
 
             ' With Auto, each folder's own display type decides: faxes and voice go to Mail, SMS
             ' to Task. Any other display type leaves Auto, which no branch below handles, so that
@@ -181,19 +181,19 @@ Public Class Engine
                 _Datentyp = Datentyp
             End If
 
-            Dim Quelle As String = oArchive.FullPath.ToString
+            Dim Quelle As String = oArchive.FullPath
             Dim Ziel As String = ""
             ' The subfolder's path relative to the source root is flattened into a suffix, every
             ' backslash becoming an underscore. It is appended to the destination without a
             ' separator. Example: root "\\srv\arch\Mail" and folder "\\srv\arch\Mail\Projects\A"
             ' give "_Projects_A". The target is then "<destination>_Projects_A", a sibling of the
             ' destination rather than a child.
-            Dim SubName As String = Quelle.ToString.Replace(Quellroot, "").Replace("\", "_")
+            Dim SubName As String = Quelle.Replace(Quellroot, "").Replace("\", "_")
             ' The source root itself maps to the destination folder unchanged.
             If SubName = "" Then
-                Ziel = KerioDestinationFolder.ToString
+                Ziel = KerioDestinationFolder
             Else
-                Ziel = KerioDestinationFolder.ToString.ToString & SubName
+                Ziel = KerioDestinationFolder & SubName
             End If
             Ziel = Ziel.Replace("/", "\")
             Ziel = CheckDestinationPathforKerio(Ziel)
@@ -201,8 +201,8 @@ Public Class Engine
             WriteProcessLog("")
             WriteProcessLog("--------------------------------------------------------------------------------------------------------------------------------------")
             WriteProcessLog(" Ordnermigration gestartet ...")
-            WriteProcessLog(" Quellordner Displayname  :" & oArchive.FullPath.ToString)
-            WriteProcessLog(" Quellordner Realname     :" & oArchive.ID.ToString)
+            WriteProcessLog(" Quellordner Displayname  :" & oArchive.FullPath)
+            WriteProcessLog(" Quellordner Realname     :" & oArchive.ID)
             WriteProcessLog(" Zielordner               :" & Ziel)
             WriteProcessLog(" Zieldatentyp             :" & _Datentyp.ToString)
             WriteProcessLog(" Anzahl Objekte im Ordner :" & oArchive.AllItems.Count.ToString)
@@ -232,7 +232,7 @@ Public Class Engine
                 Dim foDialog As New Form1
                 foDialog.Show()
                 foDialog.ProgressBar1.Maximum = oadressbook.Count
-                foDialog.Quelle.Text = oArchive.FullPath.ToString
+                foDialog.Quelle.Text = oArchive.FullPath
                 foDialog.Ziel.Text = Ziel
                 foDialog.Datentyp.Text = _Datentyp.ToString
                 foDialog.Label1.Text = "Fortschritt - Nachricht " & foDialog.ProgressBar1.Value.ToString & " von " & foDialog.ProgressBar1.Maximum.ToString
@@ -266,7 +266,7 @@ Public Class Engine
                 Dim foDialog As New Form1
                 foDialog.Show()
                 foDialog.ProgressBar1.Maximum = oMessageItems.Count + 1
-                foDialog.Quelle.Text = oArchive.FullPath.ToString
+                foDialog.Quelle.Text = oArchive.FullPath
                 foDialog.Ziel.Text = Ziel
                 foDialog.Datentyp.Text = _Datentyp.ToString
                 foDialog.Label1.Text = "Fortschritt - Nachricht " & foDialog.ProgressBar1.Value.ToString & " von " & foDialog.ProgressBar1.Maximum.ToString
@@ -380,7 +380,7 @@ Public Class Engine
                         Catch ex As Exception
                             ' Any failure escaping the migration calls is logged here, and the
                             ' loop continues with the next item.
-                            WriteExceptionLog("Leeres Messageitem übersprungen" & Err.Description.ToString)
+                            WriteExceptionLog("Leeres Messageitem übersprungen" & Err.Description)
                         End Try
 
                     Catch ex As Exception
@@ -405,7 +405,7 @@ Public Class Engine
                 Try
                     If IO.File.Exists(Item & "\index.fld") Then IO.File.Delete(Item & "\index.fld")
                 Catch ex As Exception
-                    WriteErrorLog("Fehler beim erstellen der index.bad im Ordner '" & Item & "' " & Err.Description.ToString)
+                    WriteErrorLog("Fehler beim erstellen der index.bad im Ordner '" & Item & "' " & Err.Description)
                     Return False
                 End Try
 
@@ -683,7 +683,7 @@ Public Class Engine
                                 While Not (foStream.EndOfStream Or _fertig)
                                     Dim foLine As String = foStream.ReadLine
                                     If foLine.Trim = "To:" Then foLine = "To: " & An
-                                    If foLine.ToString.StartsWith("To:") Then _fertig = True
+                                    If foLine.StartsWith("To:") Then _fertig = True
                                     foTargetData = foTargetData & foLine & vbCrLf
                                 End While
                                 If _fertig Then foTargetData = foTargetData & foStream.ReadToEnd
@@ -1395,7 +1395,7 @@ Public Class Engine
             End Select
         Catch ex As Exception
             WriteProcessLog("Fehler beim übertragen 1 Objektes")
-            WriteExceptionLog("Ordner      : " & oArchive.FullPath.ToString)
+            WriteExceptionLog("Ordner      : " & oArchive.FullPath)
             WriteExceptionLog("Zieldatentyp: Telefax")
             Try
                 WriteExceptionLog("Betreff     : " & Messageitem.Subject.ToString)
@@ -1753,7 +1753,7 @@ Public Class Engine
                     Next
 
                 Catch ex As Exception
-                    MsgBox(ex.Message.ToString)
+                    MsgBox(ex.Message)
                 End Try
             Loop
             Return result
